@@ -432,9 +432,9 @@ Module Mftdi
             (ByVal lngHandle As Integer, ByRef lpftOverlapped As lpOverlapped, ByRef lpdwBytesTransferred As Integer, ByVal bWait As Boolean) As Integer
     '
     Declare Function FT_W32_GetCommState Lib "FTD2XX.DLL" Alias "FT_W32_GetCommState" _
-            (ByVal lngHandle As Object, ByRef lpftDCB As FTDCB) As Integer
+            (ByVal lngHandle As Integer, ByRef lpftDCB As FTDCB) As Integer
     Declare Function FT_W32_SetCommState Lib "FTD2XX.DLL" Alias "FT_W32_SetCommState" _
-            (ByVal lngHandle As Object, ByRef lpftDCB As FTDCB) As Integer
+            (ByVal lngHandle As Integer, ByRef lpftDCB As FTDCB) As Integer
 
     '
     Declare Sub Sleep Lib "kernel32" Alias "Sleep" (ByVal dwMilliseconds As Integer)
