@@ -53,7 +53,8 @@ static int count = -1;
 static int device_count(void)
 {
     if (count < 0) {
-        char *list = strdup(getenv("FTD2XX_DEVICES") ? getenv("FTD2XX_DEVICES") : ""), *rest = list, *item;
+        const char *set = getenv("FTD2XX_DEVICES");
+        char *list = strdup(set ? set : ""), *rest = list, *item;
         count = 0;
         while ((item = strsep(&rest, ";")) && count < MAX_DEVICES) {
             char *description = strchr(item, '=');
