@@ -92,19 +92,23 @@ static int put(char *buffer, int length, const char *text)
     return FT_OK;
 }
 
+/* A device's serial number or description, as the FT_OPEN_BY_ flags choose; NULL for neither. */
+static const char *name_of(const device *d, uint32_t flags)
+{
+    return flags & FT_OPEN_BY_SERIAL_NUMBER ? d->serial : flags & FT_OPEN_BY_DESCRIPTION ? d->description : NULL;
+}
+
 int FT_ListDevices(void *arg1, char *arg2, uint32_t flags)
 {
-    device *d = listed((int32_t)(intptr_t)arg1);
+    device *d;
     if (flags & FT_LIST_BY_NUMBER_ONLY) {
         if (!arg1) return FT_INVALID_PARAMETER;
         *(int32_t *)arg1 = device_count();
         return FT_OK;
     }
-    if (!(flags & FT_LIST_BY_INDEX) || !arg2) return FT_INVALID_PARAMETER;
-    if (!d) return FT_DEVICE_NOT_FOUND;
-    if (flags & FT_OPEN_BY_SERIAL_NUMBER) strcpy(arg2, d->serial);
-    else if (flags & FT_OPEN_BY_DESCRIPTION) strcpy(arg2, d->description);
-    else return FT_INVALID_PARAMETER;
+    if (!(flags & FT_LIST_BY_INDEX) || !arg2 || !name_of(devices, flags)) return FT_INVALID_PARAMETER;
+    if (!(d = listed((int32_t)(intptr_t)arg1))) return FT_DEVICE_NOT_FOUND;
+    strcpy(arg2, name_of(d, flags));
     return FT_OK;
 }
 
@@ -199,9 +203,9 @@ int32_t FT_W32_CreateFile(const char *name, int32_t access, int32_t share, void 
                           int32_t flags, int32_t template_)
 {
     int32_t handle;
-    if (!name || !(flags & (FT_OPEN_BY_SERIAL_NUMBER | FT_OPEN_BY_DESCRIPTION))) return -1;
+    if (!name || !name_of(devices, flags)) return -1;
     for (int16_t i = 0; i < device_count(); i++)
-        if (!strcmp(name, flags & FT_OPEN_BY_DESCRIPTION ? devices[i].description : devices[i].serial))
+        if (!strcmp(name, name_of(&devices[i], flags)))
             return FT_Open(i, &handle) == FT_OK ? handle : -1;
     return -1;
 }
