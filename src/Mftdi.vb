@@ -213,6 +213,20 @@ Module Mftdi
         ' sizeof(DCB)                     */
         Dim BaudRate As Integer
         ' Current baud rate            */
+        Dim Flags As Integer
+        ' fBinary ... fAbortOnError bits  */
+        Dim wReserved As Short
+        Dim XonLim As Short
+        Dim XoffLim As Short
+        Dim ByteSize As Byte
+        Dim Parity As Byte
+        Dim StopBits As Byte
+        Dim XonChar As Byte
+        Dim XoffChar As Byte
+        Dim ErrorChar As Byte
+        Dim EofChar As Byte
+        Dim EvtChar As Byte
+        Dim wReserved1 As Short
     End Structure
     '/////////////////////////////////////////////////////////////////////
     '

@@ -2,7 +2,7 @@
  * Stand-in for FTD2XX.DLL, FTChipID.DLL and kernel32's Sleep on Mono, written from the Declares in
  * src/Mftdi.vb; no USB device or driver is behind it. src/App.config maps the three libraries here.
  * Devices come from FTD2XX_DEVICES, "serial=description;serial=description"; unset, there are none.
- * All state (EEPROM settings, user area, EEPROM words, loopback line, baud rate) lives in memory.
+ * All state (EEPROM settings, user area, EEPROM words, loopback line, comm state) lives in memory.
  * A handle is the device index + 1.
  */
 #include <errno.h>
@@ -35,12 +35,18 @@ typedef struct {
         SerNumEnableR, InvertTXD, InvertRXD, InvertRTS, InvertCTS, InvertDTR, InvertDSR, InvertDCD,
         InvertRI, Cbus0, Cbus1, Cbus2, Cbus3, Cbus4, RIsVCP;
 } FT_PROGRAM_DATA;
-typedef struct { int32_t DCBlength, BaudRate; } FTDCB;
+typedef struct {
+    int32_t DCBlength, BaudRate, Flags;
+    int16_t wReserved, XonLim, XoffLim;
+    uint8_t ByteSize, Parity, StopBits, XonChar, XoffChar, ErrorChar, EofChar, EvtChar;
+    int16_t wReserved1;
+} FTDCB;
 typedef struct { int32_t Internal, InternalHigh, Offset, OffsetHigh, hEvent; } lpOverlapped;
 
 typedef struct {
     char serial[16], description[64];
-    int open, baud, fill;
+    int open, fill;
+    FTDCB dcb;
     FT_PROGRAM_DATA settings;
     char ua[UA_SIZE];
     uint16_t words[EE_WORDS];
@@ -63,7 +69,8 @@ static int device_count(void)
             device *d = &devices[count++];
             strncpy(d->serial, item, sizeof d->serial - 1);
             strncpy(d->description, description ? description : "", sizeof d->description - 1);
-            d->baud = 9600;
+            d->dcb.BaudRate = 9600;
+            d->dcb.ByteSize = 8;
             memset(d->words, 0xFF, sizeof d->words);
         }
         free(list);
@@ -248,8 +255,8 @@ int FT_W32_GetCommState(int32_t handle, FTDCB *dcb)
 {
     device *d = opened(handle);
     if (!d) return 0;
+    *dcb = d->dcb;
     dcb->DCBlength = sizeof *dcb;
-    dcb->BaudRate = d->baud;
     return 1;
 }
 
@@ -257,7 +264,7 @@ int FT_W32_SetCommState(int32_t handle, FTDCB *dcb)
 {
     device *d = opened(handle);
     if (!d) return 0;
-    d->baud = dcb->BaudRate;
+    d->dcb = *dcb;
     return 1;
 }
 
