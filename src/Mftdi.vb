@@ -238,7 +238,7 @@ Module Mftdi
 
     '/////////////////////////////////////////////////////////////////////
     '
-    '   ft_api.bas.tmp - for eeprom programming
+    '   ft_api.bas - for eeprom programming
     '
     '/////////////////////////////////////////////////////////////////////
     '
@@ -339,7 +339,7 @@ Module Mftdi
 
     '!/////////////////////////////////////////////////////////////////////
     '
-    '   Original  xFTD2XX.DLL FUNCTIONS 12.08.99 Initial
+    '   Original  FTD2XX.DLL FUNCTIONS 12.08.99 Initial
     '
     '/////////////////////////////////////////////////////////////////////
     '
@@ -352,7 +352,7 @@ Module Mftdi
             (ByVal lngHandle As Integer) As Integer
     '/////////////////////////////////////////////////////////////////////
     '
-    '   Original  FTC_CHIP_ID.DLL FUNCTIONS 12.08.99 Initial
+    '   Original  FTChipID.DLL FUNCTIONS 12.08.99 Initial
     '
     '/////////////////////////////////////////////////////////////////////
     '
@@ -396,7 +396,7 @@ Module Mftdi
 
     '/////////////////////////////////////////////////////////////////////
     '
-    '   Original  xFTD2XX.DLL Funktions FOR.NATIVE WIN D2XX
+    '   Original  FTD2XX.DLL Funktions FOR.NATIVE WIN D2XX
     '                                     19.08.2001
 
     '/////////////////////////////////////////////////////////////////////
