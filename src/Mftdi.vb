@@ -175,8 +175,8 @@ Module Mftdi
     ''' <summary>
     ''' Hex literal &amp;HFFFFFFFF as Integer is -1, so compare against -1, not 4294967295.
     ''' </summary>
-    Private Const WAIT_FAILD As Integer = &HFFFFFFFF
-    Private Const WAIT_OBJECT_0 As Integer = &H0L
+    Private Const WAIT_FAILED As Integer = &HFFFFFFFF
+    Private Const WAIT_OBJECT_0 As Integer = &H0
     ''' <summary>
     ''' &amp;H102 is 258.
     ''' </summary>
