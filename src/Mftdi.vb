@@ -132,9 +132,6 @@ Module Mftdi
     '
     Public Const FT_FLOW_NONE As Short = 0
 
-    ''' <summary>
-    ''' The S suffix makes these Short literals: 256, 512 and 1024, one bit each.
-    ''' </summary>
     Public Const FT_FLOW_RTS_CTS As Short = &H100S
 
     Public Const FT_FLOW_DTR_DSR As Short = &H200S
@@ -172,14 +169,8 @@ Module Mftdi
     ''' </summary>
     Public Const FT_EVENT_MODEM_STATUS As Short = 2
     Private Const WAIT_ABANDONED As Integer = &H80    'Eigentümer ist vermutlich schon ausgestiegen
-    ''' <summary>
-    ''' Hex literal &amp;HFFFFFFFF as Integer is -1, so compare against -1, not 4294967295.
-    ''' </summary>
     Private Const WAIT_FAILED As Integer = &HFFFFFFFF
     Private Const WAIT_OBJECT_0 As Integer = &H0
-    ''' <summary>
-    ''' &amp;H102 is 258.
-    ''' </summary>
     Private Const WAIT_TIMEOUT As Integer = &H102    'Timeout interval elapsed 
 
     '
@@ -503,9 +494,6 @@ Module Mftdi
     ''' opening a second device overwrites it.
     ''' </summary>
     Public lngHandle As Integer
-    ''' <summary>
-    ''' In VB.NET the As clause covers both names, so hThread and hThreadID are both Integer.
-    ''' </summary>
     Public hThread, hThreadID As Integer
     Public hEvent As Integer
     Public EventMask As Integer
