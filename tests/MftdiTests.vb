@@ -118,12 +118,12 @@ Public Class MftdiTests
         Assert.Equal(-1, FT_W32_CreateFile("FT0000", 0, 0, security, 3, FT_OPEN_BY_SERIAL_NUMBER, 0))
         Dim handle As Integer = FT_W32_CreateFile("OPP Interface B", 0, 0, security, 3, FT_OPEN_BY_DESCRIPTION, 0)
         state.BaudRate = 115200
-        state.Parity = 2
+        state.Parity = FT_PARITY_EVEN
         Assert.NotEqual(0, FT_W32_SetCommState(handle, state))
         state = New FTDCB()
         Assert.NotEqual(0, FT_W32_GetCommState(handle, state))
         Assert.Equal(115200, state.BaudRate)
-        Assert.Equal(2, state.Parity)
+        Assert.Equal(FT_PARITY_EVEN, state.Parity)
         Assert.Equal(Len(state), state.DCBlength)
         Assert.NotEqual(0, FT_W32_WriteFile(handle, "ping", 4, written, overlapped))
         Assert.Equal(4, written)
